@@ -133,6 +133,8 @@ Module Program
             w.Write(50000) : w.Write(CByte(1)) : w.Write(CByte(16)) : w.Write(CUShort(ex.Message.Length)) : w.Write(text)
             w.Write(CUShort(0)) : w.Write(0)
             WriteDone(w, 2, 0)
+        Finally
+            command.Dispose()
         End Try
     End Sub
 
