@@ -86,7 +86,7 @@ Partial Class passwords_shared_requestaccesspopup
     Sub PopulateListAdministrators()
 
         Dim strPasswordListID As String = Session("RA_PasswordListID")
-        Dim strQuery As String, strAdministratorList As String = ""
+        Dim strQuery As String, strRedirectURL As String = ""
         strQuery = ""
 
         Try
@@ -153,12 +153,12 @@ Partial Class passwords_shared_requestaccesspopup
 
             If ex.Message = "RedirectException" Or ex.Message = "Padding is invalid and cannot be removed." Then
 
-                If strAdministratorList.ToString() = "" Then
+                If strRedirectURL = "" Then
                     ' Names the failing method, e.g. "?method=PopulateListAdministrators".
-                    strAdministratorList = "/error/dataintegrityerror.aspx?method=" & HttpContext.Current.Server.UrlEncode(System.Reflection.MethodBase.GetCurrentMethod().Name)
+                    strRedirectURL = "/error/dataintegrityerror.aspx?method=" & HttpContext.Current.Server.UrlEncode(System.Reflection.MethodBase.GetCurrentMethod().Name)
                 End If
 
-                HttpContext.Current.Response.Redirect(strAdministratorList, True)
+                HttpContext.Current.Response.Redirect(strRedirectURL, True)
 
             Else
 
