@@ -113,17 +113,17 @@ Partial Class passwords_shared_requestaccesspopup
                 Dim command As SqlCommand = New SqlCommand(strQuery, connection)
                 command.Parameters.AddWithValue("@PasswordListID", strPasswordListID)
 
-                Dim reader1 As SqlDataReader = command.ExecuteReader()
+                Dim reader As SqlDataReader = command.ExecuteReader()
 
                 Dim strFullName As String
 
-                If reader1.HasRows Then
-                    Do While reader1.Read()
+                If reader.HasRows Then
+                    Do While reader.Read()
 
                         ' The UserID is appended so administrators with the same name stay
                         ' distinct, e.g. "First Last (42)".
-                        strFullName = reader1("FirstName").ToString() & " " & reader1("SurName").ToString() & " (" & reader1("UserID").ToString() & ")"
-                        SendRequestToComboBox.Items.Add(New RadComboBoxItem(strFullName, reader1("UserID")))
+                        strFullName = reader("FirstName").ToString() & " " & reader("SurName").ToString() & " (" & reader("UserID").ToString() & ")"
+                        SendRequestToComboBox.Items.Add(New RadComboBoxItem(strFullName, reader("UserID")))
 
                     Loop
                 End If
