@@ -164,9 +164,9 @@ Partial Class passwords_shared_requestaccesspopup
 
                 ' The page still renders, and if the query failed the default entry was never
                 ' inserted.
-                HttpContext.Current.Session("ErrorCode") = ex.Message.ToString()
-                HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString()
-                Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString() & ", StackTrace = " & ex.StackTrace.ToString(), "Error")
+                HttpContext.Current.Session("ErrorCode") = ex.Message
+                HttpContext.Current.Session("stacktrace") = ex.StackTrace
+                Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
 
             End If
 
